@@ -1,0 +1,74 @@
+Imports System.IO
+Imports PrivaTor
+Imports Xunit
+
+' Runs LongFiles as a front end does, on a tree under the temp folder. Paths that LongFiles gives
+' back are written with "\", so the tree's own paths are kept in that form too.
+Public Class LongFilesTests
+    Implements IDisposable
+
+    Private ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "lf_" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly Deep As String = Root & "\" & New String("a"c, 120) & "\" & New String("b"c, 120)
+    Private ReadOnly LongFile As String = Deep & "\long_first_file.txt"
+    Private ReadOnly SubFile As String = Deep & "\sub\long_second_file.txt"
+    Private ReadOnly Recycled As String = Root & "\$RECYCLE.BIN\" & New String("c"c, 250) & "\recycled.txt"
+
+    Public Sub New()
+        For Each f In {LongFile, SubFile, Recycled, Root & "\short.txt"}
+            Directory.CreateDirectory(Path.GetDirectoryName(Disk(f)))
+            File.WriteAllText(Disk(f), f)
+        Next
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(Root, True)
+    End Sub
+
+    Private Shared Function Disk(ByVal p As String) As String
+        Return p.Replace("\"c, Path.DirectorySeparatorChar)
+    End Function
+
+    <Fact>
+    Public Sub TreeScanInBackgroundFindsEachLongFileOnce()
+        Dim lf As New LongFiles
+        lf.GetAll256FilesfromDir(Root)
+        Dim waited As Integer = 0
+        While lf.LFStatus <> "Completed" AndAlso waited < 10000
+            Threading.Thread.Sleep(20)
+            waited += 20
+        End While
+        Assert.Equal("Completed", lf.LFStatus)
+        Assert.Equal(100, lf.LFProgress)
+        Dim found = lf.GetAll256Files().ToList()
+        found.Sort()
+        Assert.Equal({LongFile, SubFile}, found)
+    End Sub
+
+    <Fact>
+    Public Sub OneFolderGivesOnlyItsOwnLongFiles()
+        Assert.Equal({LongFile}, New LongFiles().GetLongFilesfromDir(Deep))
+    End Sub
+
+    <Fact>
+    Public Sub CopyToTempCutsTheNameAndNumbersAClash()
+        File.WriteAllText(Disk(Deep & "\long_firm_file.txt"), "second")
+        Dim temp As String = Root & "\temp"
+        Dim lf As New LongFiles
+        Assert.Equal(temp & "\long_fir.txt", lf.MoveFilestoTemp(Deep, temp, "long_first_file.txt", 8))
+        Assert.Equal(LongFile, File.ReadAllText(Disk(temp & "\long_fir.txt")))
+        Assert.Equal(temp & "\long_fir(1).txt", lf.MoveFilestoTemp(Deep, temp, "long_firm_file.txt", 8))
+        Assert.Equal("second", File.ReadAllText(Disk(temp & "\long_fir(1).txt")))
+    End Sub
+
+    <Fact>
+    Public Sub WriteLogAppendsAndNeverThrows()
+        Dim lf As New LongFiles
+        lf.WriteLog("nowhere")
+        lf.strLog = Disk(Root & "\run.log")
+        lf.WriteLog("first entry")
+        lf.WriteLog("second entry")
+        Dim lines = File.ReadAllLines(lf.strLog)
+        Assert.Equal(2, lines.Length)
+        Assert.EndsWith(" second entry", lines(1))
+    End Sub
+End Class
