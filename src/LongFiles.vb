@@ -226,7 +226,7 @@ Public Class LongFiles
         Dim strPath As String
         Try
             strPath = ""
-            dirPath = sPat.Split(Path.DirectorySeparatorChar)
+            dirPath = sPat.Split("\"c)
             If Not dirPath Is Nothing And dirPath.Length > 0 Then
                 If dirPath.Length = 1 Then
                     Return dirPath(0).ToString

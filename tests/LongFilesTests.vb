@@ -50,6 +50,14 @@ Public Class LongFilesTests
     End Sub
 
     <Fact>
+    Public Sub LongFilePathSplitsIntoFolderAndName()
+        Dim lf As New LongFiles
+        Dim found = lf.GetLongFilesfromDir(Deep)
+        Assert.Equal({Deep & "\", "long_first_file.txt"}, lf.GetLongFileNameDirfromPath(found(0)))
+        Assert.Equal({"", ""}, lf.GetLongFileNameDirfromPath(Deep & "\missing.txt"))
+    End Sub
+
+    <Fact>
     Public Sub CopyToTempCutsTheNameAndNumbersAClash()
         File.WriteAllText(Disk(Deep & "\long_firm_file.txt"), "second")
         Dim temp As String = Root & "\temp"
