@@ -348,11 +348,11 @@ Public Class LongFiles
         End If
         If (AppendBS(strSourcePath) & strFileName).Length > intFileNameLength Then
             extension = IO.Path.GetExtension(AppendBS(strSourcePath) & strFileName)
-            strFile = strFileName.Replace(extension, "")
+            strFile = Replace(strFileName, extension, "")
             strFile = strFile.Substring(0, intFileNameLength)
             strFile = AppendBS(strDestPath) & strFile & extension
         Else
-            strFile = strFileName
+            strFile = AppendBS(strDestPath) & strFileName
         End If
 
         ' On a collision a "(n)" suffix is chosen, and intFleCNT is reset so the next file starts
@@ -397,12 +397,12 @@ Public Class LongFiles
                 extension = IO.Path.GetExtension(strFileName)
                 If strFileName.Length > intFileNameLength Then
                     strFileName = strFileName.Substring(0, intFileNameLength)
-                    strFN = strFileName.Replace(extension, "")
+                    strFN = Replace(strFileName, extension, "")
                     intFleCNT = intFleCNT + 1
                     strFName = strFN & "(" & intFleCNT.ToString & ")" & extension
                     Call FileNameCreation(strFolName, strFName, intFileNameLength)
                 Else
-                    strFN = strFileName.Replace(extension, "")
+                    strFN = Replace(strFileName, extension, "")
                     intFleCNT = intFleCNT + 1
                     strFName = strFN & "(" & intFleCNT.ToString & ")" & extension
                     Call FileNameCreation(strFolName, strFName, intFileNameLength)

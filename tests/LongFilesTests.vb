@@ -66,6 +66,14 @@ Public Class LongFilesTests
         Assert.Equal(LongFile, File.ReadAllText(Disk(temp & "\long_fir.txt")))
         Assert.Equal(temp & "\long_fir(1).txt", lf.MoveFilestoTemp(Deep, temp, "long_firm_file.txt", 8))
         Assert.Equal("second", File.ReadAllText(Disk(temp & "\long_fir(1).txt")))
+        ' A path no longer than the length keeps the name, in the temp folder.
+        Assert.Equal(temp & "\short.txt", lf.MoveFilestoTemp(Root, temp, "short.txt", 1000))
+        Assert.Equal(Root & "\short.txt", File.ReadAllText(Disk(temp & "\short.txt")))
+        ' A name without an extension is cut and numbered too.
+        File.WriteAllText(Disk(Deep & "\long_noext_file"), "third")
+        Assert.Equal(temp & "\long_noe", lf.MoveFilestoTemp(Deep, temp, "long_noext_file", 8))
+        Assert.Equal("third", File.ReadAllText(Disk(temp & "\long_noe")))
+        Assert.Equal(temp & "\long_noe(1)", lf.MoveFilestoTemp(Deep, temp, "long_noext_file", 8))
     End Sub
 
     <Fact>
