@@ -13,10 +13,14 @@ Module Program
         End If
         objLF.strLog = "LongFiles.log"
         objLF.GetAll256FilesfromDir(args(0))
-        While objLF.LFStatus <> "Completed"
+        While objLF.LFStatus <> "Completed" And objLF.LFStatus <> "Error"
             Console.WriteLine(objLF.LFStatus & " " & objLF.LFProgress & "%")
             Threading.Thread.Sleep(200)
         End While
+        If objLF.LFStatus = "Error" Then
+            Console.WriteLine(objLF.LFError)
+            Environment.Exit(1)
+        End If
         For Each strFile In objLF.GetAll256Files()
             Console.WriteLine(strFile)
             strArr = objLF.GetLongFileNameDirfromPath(strFile)

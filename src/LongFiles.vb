@@ -176,13 +176,13 @@ Public Class LongFiles
     End Sub
     ''' <summary>
     ''' Status goes Started, Running, Completed with progress 0, 30, 100. Progress does not move
-    ''' during the tree walk. Under On Error Resume Next a failing step is skipped, so Completed and
-    ''' 100 are still set.
+    ''' during the tree walk. A failing step, such as a folder that cannot be read, ends the scan
+    ''' and the error goes to the caller. Each scan starts with an empty table.
     ''' </summary>
     Function GetAll256FilesfromDirectories(ByVal Path As String) As String()
-        On Error Resume Next
         LFStatus = "Started"
         LFProgress = 0
+        dt = New DataTable
         Call DynamicDataTable()
         LFStatus = "Running"
         LFProgress = 30
@@ -469,6 +469,7 @@ Public Class LongFiles
             ' the process alive on exit.
             BackupThread = New Threading.Thread(Sub() LFThread(Path))
             BackupThread.IsBackground = True
+            LFStatus = "Started"
             BackupThread.Start()
             Return Coleccion
         Catch ex As Exception
@@ -479,7 +480,8 @@ Public Class LongFiles
     End Function
 
     ''' <summary>
-    ''' Errors are written through WriteLog. The Boolean result is discarded by the thread lambda.
+    ''' Errors are written through WriteLog and to LFError, and LFStatus becomes "Error". The
+    ''' Boolean result is discarded by the thread lambda.
     ''' </summary>
     Private Function LFThread(ByVal Path As String) As Boolean
 
@@ -489,6 +491,8 @@ Public Class LongFiles
         Catch ex As Exception
             strLastErrMsg = ex.Message & " in LFThread()"
             WriteLog(strLastErrMsg)
+            LFError = strLastErrMsg
+            LFStatus = "Error"
             Return False
         End Try
     End Function

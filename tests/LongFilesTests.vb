@@ -28,20 +28,32 @@ Public Class LongFilesTests
         Return p.Replace("\"c, Path.DirectorySeparatorChar)
     End Function
 
-    <Fact>
-    Public Sub TreeScanInBackgroundFindsEachLongFileOnce()
-        Dim lf As New LongFiles
-        lf.GetAll256FilesfromDir(Root)
+    ' Starts a background scan and polls it as a front end does; gives the status it ends in.
+    Private Shared Function Scan(ByVal lf As LongFiles, ByVal folder As String) As String
+        lf.GetAll256FilesfromDir(folder)
         Dim waited As Integer = 0
-        While lf.LFStatus <> "Completed" AndAlso waited < 10000
+        While lf.LFStatus <> "Completed" AndAlso lf.LFStatus <> "Error" AndAlso waited < 10000
             Threading.Thread.Sleep(20)
             waited += 20
         End While
-        Assert.Equal("Completed", lf.LFStatus)
+        Return lf.LFStatus
+    End Function
+
+    <Fact>
+    Public Sub TreeScanInBackgroundFindsEachLongFileOnce()
+        Dim lf As New LongFiles
+        Assert.Equal("Completed", Scan(lf, Root))
         Assert.Equal(100, lf.LFProgress)
         Dim found = lf.GetAll256Files().ToList()
         found.Sort()
         Assert.Equal({LongFile, SubFile}, found)
+        ' A second scan on the same instance gives only what is there now.
+        File.Delete(Disk(SubFile))
+        Assert.Equal("Completed", Scan(lf, Root))
+        Assert.Equal({LongFile}, lf.GetAll256Files())
+        ' A folder that cannot be read ends the scan in an error, not in Completed.
+        Assert.Equal("Error", Scan(lf, Root & "\missing"))
+        Assert.Contains("missing", lf.LFError)
     End Sub
 
     <Fact>
