@@ -270,8 +270,8 @@ Public Class LongFiles
                     ' give "b.txt", with DirectoryName "C:\a".
                     dt.Rows.Add(lngContador + 1, filePath.Replace(AppendBS(Path), ""), Path)
                 Else
-                    objView.Sort = "ID"
-                    If objView.Find("FileName = '" & filePath.Replace(AppendBS(Path), "") & "' And DirectoryName = '" & Path & "'" & "") = -1 Then
+                    objView.Sort = "FileName, DirectoryName"
+                    If objView.Find(New Object() {filePath.Replace(AppendBS(Path), ""), Path}) = -1 Then
                         dt.Rows.Add(lngContador + 1, filePath.Replace(AppendBS(Path), ""), Path)
                     End If
                 End If
@@ -305,9 +305,7 @@ Public Class LongFiles
     Function GetLongFilesfromDir_Old(ByVal Path As String) As String()
         On Error Resume Next
         DynamicDataTable()
-        Path="D:\aaaaaaa assssssssss ssssssssssssss"
         TreeScan(Path)
-        Path="D:\aaaaaaa assssssssss ssssssssssssss\Lena asaaa asasas asas a\a\aaaa\dfhdfh dfhdfh dfhdfh dfhdfh dfhdfh dfhdfh dfh\Lena Test Files sdfgsdg dasfsdgf sdgs sdgsdg sdgasfadgs eryhre fgn rt fgnfgjfgjf dfhdfdhf dfhrtdtudf derturtiurtki fyklgjlgh dfgsdgsdg kghklghlk dfsdsdgsgsdg rturturtu gfvhvhncvn ttyty sdgsdg dfeshsdg reswtgwse"
 
         Dim objTAble As DataTable
         Dim lngContador As Integer
