@@ -206,11 +206,11 @@ Public Class LongFiles
             strMessage = ""
             strPath = GetDirNamefromFilePath(Path)
             strMessage = Path.Replace(strPath, "")
-            strArr(-1 + 1) = strPath
-            strArr(0 + 1) = strMessage
+            strArr(0) = strPath
+            strArr(1) = strMessage
         Else
-            strArr(-1 + 1) = ""
-            strArr(0 + 1) = ""
+            strArr(0) = ""
+            strArr(1) = ""
         End If
         Return strArr
     End Function
@@ -286,7 +286,7 @@ Public Class LongFiles
         ' Coleccion is rebuilt from the whole accumulated table on each call, so it holds every
         ' file found so far as DirectoryName\FileName. An empty table gives a zero-length array.
         ReDim Coleccion(dt.Rows.Count - 1)
-        If (Not (dt) Is Nothing) And dt.Rows.Count > 0 Then
+        If dt IsNot Nothing And dt.Rows.Count > 0 Then
             For intCounter = 0 To dt.Rows.Count - 1
                 Coleccion(intCounter) = AppendBS(CStr(dt.Rows(intCounter).ItemArray(2).ToString)) & CStr(dt.Rows(intCounter).ItemArray(1).ToString)
             Next
@@ -321,7 +321,7 @@ Public Class LongFiles
         objTAble = GetDistinctRecords(CType(dt, DataTable), strColumnNames)
         dt = objTAble.Copy
         ReDim Coleccion(dt.Rows.Count - 1)
-        If (Not (dt) Is Nothing) And dt.Rows.Count > 0 Then
+        If dt IsNot Nothing And dt.Rows.Count > 0 Then
             For intCounter = 0 To dt.Rows.Count - 1
                 Coleccion(intCounter) = CStr(dt.Rows(intCounter).ItemArray(1).ToString)
             Next
@@ -340,8 +340,7 @@ Public Class LongFiles
         ' FileNameCreation checks its candidates against it.
         strFolName = strDestPath
         Dim strFile As String = ""
-        If LongPathDirectory.Exists(strDestPath) Then
-        Else
+        If Not LongPathDirectory.Exists(strDestPath) Then
             LongPathDirectory.Create(strDestPath)
         End If
         If (AppendBS(strSourcePath) & strFileName).Length > intFileNameLength Then
