@@ -151,7 +151,7 @@ Public Class LongFiles
                 If System.IO.File.Exists(strLog) = False Then
                     System.IO.File.Create(strLog).Close()
                 End If
-                strMessage = CStr(Date.Now.ToString) & " " & strMessage
+                strMessage = Date.Now.ToString & " " & strMessage
                 objWriter = New System.IO.StreamWriter(strLog, True)
                 objWriter.WriteLine(strMessage)
                 objWriter.Close()
@@ -229,16 +229,16 @@ Public Class LongFiles
             dirPath = sPat.Split("\"c)
             If Not dirPath Is Nothing And dirPath.Length > 0 Then
                 If dirPath.Length = 1 Then
-                    Return dirPath(0).ToString
+                    Return dirPath(0)
                 End If
                 For i = 0 To dirPath.Length - 2
                     If dirPath(i) <> "" Then
                         If i = 0 Then
-                            strPath = AppendBS(dirPath(0).ToString) & dirPath(1).ToString
+                            strPath = AppendBS(dirPath(0)) & dirPath(1)
                             ' Changing the loop counter skips segment 1, which was already added.
                             i = i + 1
                         Else
-                            strPath = AppendBS(strPath) & dirPath(i).ToString
+                            strPath = AppendBS(strPath) & dirPath(i)
                         End If
                     End If
                 Next
@@ -253,7 +253,7 @@ Public Class LongFiles
 
     Function GetLongFilesfromDir(ByVal Path As String) As String()
         On Error Resume Next
-        Dim strColumnNames(-1) As String
+        Dim strColumnNames As String()
         DynamicDataTable()
         Dim objTAble As DataTable
         Dim lngContador As Integer
@@ -288,7 +288,7 @@ Public Class LongFiles
         ReDim Coleccion(dt.Rows.Count - 1)
         If dt IsNot Nothing And dt.Rows.Count > 0 Then
             For intCounter = 0 To dt.Rows.Count - 1
-                Coleccion(intCounter) = AppendBS(CStr(dt.Rows(intCounter).ItemArray(2).ToString)) & CStr(dt.Rows(intCounter).ItemArray(1).ToString)
+                Coleccion(intCounter) = AppendBS(dt.Rows(intCounter).ItemArray(2).ToString) & dt.Rows(intCounter).ItemArray(1).ToString
             Next
         End If
         Return Coleccion
@@ -298,9 +298,7 @@ Public Class LongFiles
     ''' Distinct only over the listed columns. The result is a new table and dt is not changed.
     ''' </summary>
     Public Shared Function GetDistinctRecords(ByVal dt As System.Data.DataTable, ByVal Columns() As String) As DataTable
-        Dim dtUniqRecords As New DataTable()
-        dtUniqRecords = dt.DefaultView.ToTable(True, Columns)
-        Return dtUniqRecords
+        Return dt.DefaultView.ToTable(True, Columns)
     End Function
     Function GetLongFilesfromDir_Old(ByVal Path As String) As String()
         On Error Resume Next
@@ -323,7 +321,7 @@ Public Class LongFiles
         ReDim Coleccion(dt.Rows.Count - 1)
         If dt IsNot Nothing And dt.Rows.Count > 0 Then
             For intCounter = 0 To dt.Rows.Count - 1
-                Coleccion(intCounter) = CStr(dt.Rows(intCounter).ItemArray(1).ToString)
+                Coleccion(intCounter) = dt.Rows(intCounter).ItemArray(1).ToString
             Next
         End If
         Return Coleccion
@@ -384,13 +382,10 @@ Public Class LongFiles
     ''' returns whatever strFName last held.
     ''' </summary>
     Private Function FileNameCreation(ByVal strFolderName As String, ByVal strFileName As String, ByVal intFileNameLength As Long) As String
-        Dim strExt As String = ""
-        Dim strTestName As String
         Dim strFN As String
         strFN = ""
         If Not strFileName = "" Then
             If CheckFileAlreayExists(AppendBS(strFolderName) & strFileName) Then
-                strTestName = ""
                 extension = IO.Path.GetExtension(strFileName)
                 If strFileName.Length > intFileNameLength Then
                     strFileName = strFileName.Substring(0, intFileNameLength)
