@@ -200,14 +200,14 @@ Public Class LongFiles
         On Error Resume Next
         Dim strArr(1) As String
         Dim strPath As String
-        Dim strMessage As String
+        Dim strFileName As String
         If LongPathFile.Exists(Path) Then
             strPath = ""
-            strMessage = ""
+            strFileName = ""
             strPath = GetDirNamefromFilePath(Path)
-            strMessage = Path.Replace(strPath, "")
+            strFileName = Path.Replace(strPath, "")
             strArr(0) = strPath
-            strArr(1) = strMessage
+            strArr(1) = strFileName
         Else
             strArr(0) = ""
             strArr(1) = ""
@@ -352,7 +352,7 @@ Public Class LongFiles
 
         ' On a collision a "(n)" suffix is chosen, and intFleCNT is reset so the next file starts
         ' again at 1. Copy overwrites with True.
-        If CheckFileAlreayExists(strFile) Then
+        If CheckFileAlreadyExists(strFile) Then
             strFile = FileNameCreation(strSourcePath, strFileName, intFileNameLength)
             intFleCNT = 0
             strFile = AppendBS(strDestPath) & strFile
@@ -362,7 +362,7 @@ Public Class LongFiles
         End If
         Return strFile
     End Function
-    Private Function CheckFileAlreayExists(ByVal strFileName As String) As Boolean
+    Private Function CheckFileAlreadyExists(ByVal strFileName As String) As Boolean
         If strFileName = "" Then
             Return False
         End If
@@ -385,7 +385,7 @@ Public Class LongFiles
         Dim strFN As String
         strFN = ""
         If Not strFileName = "" Then
-            If CheckFileAlreayExists(AppendBS(strFolderName) & strFileName) Then
+            If CheckFileAlreadyExists(AppendBS(strFolderName) & strFileName) Then
                 extension = IO.Path.GetExtension(strFileName)
                 If strFileName.Length > intFileNameLength Then
                     strFileName = strFileName.Substring(0, intFileNameLength)
@@ -411,13 +411,13 @@ Public Class LongFiles
     ''' </summary>
     Private Sub DynamicDataTable()
         Dim columnID As New DataColumn("ID", GetType(Integer))
-        Dim columnCity As DataColumn
-        Dim columnName As DataColumn
-        columnName = New DataColumn("FileName", GetType(String))
-        columnCity = New DataColumn("DirectoryName", GetType(String))
+        Dim columnDirectoryName As DataColumn
+        Dim columnFileName As DataColumn
+        columnFileName = New DataColumn("FileName", GetType(String))
+        columnDirectoryName = New DataColumn("DirectoryName", GetType(String))
         dt.Columns.Add(columnID)
-        dt.Columns.Add(columnName)
-        dt.Columns.Add(columnCity)
+        dt.Columns.Add(columnFileName)
+        dt.Columns.Add(columnDirectoryName)
     End Sub
 
     Dim strLFStatus As String = "Ready"
